@@ -37,7 +37,7 @@ Namespace Global.System.DirectoryServices
 
         ' IsAccountLocked
         Public Function InvokeGet(propertyName As String) As Object
-            Dim lockoutTime = Connection.Read(Path).getAttribute("lockoutTime")
+            Dim lockoutTime = Connection.Read(Path, {"lockoutTime"}).getAttribute("lockoutTime")
             Return lockoutTime IsNot Nothing AndAlso lockoutTime.StringValue <> "0"
         End Function
 
@@ -52,7 +52,7 @@ Namespace Global.System.DirectoryServices
 
         ' Without a root, the domain is searched.
         Public Sub New(Optional searchRoot As DirectoryEntry = Nothing)
-            Me.SearchRoot = If(searchRoot, New DirectoryEntry(DirectoryEntry.Connection.Read("").getAttribute("defaultNamingContext").StringValue))
+            Me.SearchRoot = If(searchRoot, New DirectoryEntry(DirectoryEntry.Connection.Read("", {"defaultNamingContext"}).getAttribute("defaultNamingContext").StringValue))
         End Sub
 
         Public Function FindOne() As SearchResult
