@@ -11,8 +11,7 @@ samba-tool domain provision --targetdir=$PWD/ad --realm=AD.TEST --domain=AD --se
 samba -s ad/etc/smb.conf -l ad --option='ldap server require strong auth=no' >ad/samba.log 2>&1
 samba-tool domain passwordsettings set --min-pwd-age=0 --account-lockout-threshold=2 -s ad/etc/smb.conf
 for u in alice bob; do samba-tool user create $u Start-Pass1 -s ad/etc/smb.conf; done
-Xvfb :99 -nolock >ad/xvfb.log 2>&1 & echo $! >ad/xvfb.pid
-DISPLAY=:99 fastcgi-mono-server4 /applications=/:$PWD/src /socket=tcp:127.0.0.1:9000 >ad/fastcgi.log 2>&1 &
+fastcgi-mono-server4 /applications=/:$PWD/src /socket=tcp:127.0.0.1:9000 >ad/fastcgi.log 2>&1 &
 echo $! >ad/fastcgi.pid
 nginx -p $PWD -c stubs/nginx.conf
 for i in {1..60}; do

@@ -142,9 +142,9 @@ Public Class change
 
             'Check Account Locked
             If IsAccountLocked(UserId) = True Then
-                MsgBox("Your account is locked.", MsgBoxStyle.OkOnly, "AccountLocked")
+                CType(HttpContext.Current.Handler, Page).ClientScript.RegisterStartupScript(GetType(change), "AccountLocked", "alert('Your account is locked.')", True)
             Else
-                MsgBox("The password could not be changed.", MsgBoxStyle.OkOnly, "BadPassword")
+                CType(HttpContext.Current.Handler, Page).ClientScript.RegisterStartupScript(GetType(change), "BadPassword", "alert('The password could not be changed.')", True)
             End If
         Catch ex As Exception
 

@@ -23,15 +23,6 @@ Public Class ChangeTests
         End Try
     End Function
 
-    ' True when bob's post with a wrong password shows the box of this title, which is then closed.
-    Private Shared Function MessageBoxShown(title As String) As Boolean
-        Dim posting = Task.Run(Function() Post("bob", "Wrong-1"))
-        Dim xdotool = Process.Start("timeout", "30 env DISPLAY=:99 xdotool search --sync --onlyvisible --name " & title & " key --window %1 Return")
-        xdotool.WaitForExit()
-        posting.Wait()
-        Return xdotool.ExitCode <> 124
-    End Function
-
     <Fact>
     Public Sub ShowsSignedInName()
         Assert.Contains("value=""alice""", Client("alice").DownloadString(Url))
@@ -47,8 +38,8 @@ Public Class ChangeTests
 
     <Fact>
     Public Sub WrongPasswordThenLocked()
-        Assert.True(MessageBoxShown("BadPassword"))
-        Assert.True(MessageBoxShown("AccountLocked"))
+        Assert.Contains("alert('The password could not be changed.')", Post("bob", "Wrong-1"))
+        Assert.Contains("alert('Your account is locked.')", Post("bob", "Wrong-1"))
     End Sub
 
     <Fact>
