@@ -42,6 +42,8 @@ Public Class change
 
         'Do a search on the directory (fEverything or anything that matches the userID
         Dim mySearchResult As SearchResult = D_Searcher.FindOne
+        D_Searcher.Dispose()
+        deDirEntry.Dispose()
 
         'Check for no results
         If mySearchResult IsNot Nothing Then
@@ -89,16 +91,17 @@ Public Class change
     Public Shared Function IsAccountLocked(ByVal userName As String) As Boolean
         Try
             'Get the user
-            Dim entry As DirectoryEntry = ADPassChange.change.GetUser(userName)
+            Using entry As DirectoryEntry = ADPassChange.change.GetUser(userName)
 
-            'Check for no user
-            If entry Is Nothing Then Return False
+                'Check for no user
+                If entry Is Nothing Then Return False
 
-            ' InvokeGet reads the ADSI IsAccountLocked property, returned as Object, so CBool
-            ' converts it.
-            If CBool(entry.InvokeGet("IsAccountLocked")) Then Return True
+                ' InvokeGet reads the ADSI IsAccountLocked property, returned as Object, so CBool
+                ' converts it.
+                If CBool(entry.InvokeGet("IsAccountLocked")) Then Return True
 
-            Return False
+                Return False
+            End Using
         Catch ex As Exception
             ' The original exception text is kept in the new message, since the inner exception is
             ' not attached.
@@ -150,6 +153,8 @@ Public Class change
 
             ' Bare Throw rethrows with the original stack trace intact.
             Throw
+        Finally
+            entry.Dispose()
         End Try
 
     End Sub

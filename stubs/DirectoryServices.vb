@@ -4,6 +4,7 @@ Imports Novell.Directory.Ldap
 
 Namespace Global.System.DirectoryServices
     Public Class DirectoryEntry
+        Implements IDisposable
         ' One for the process: on Mono, Novell's Disconnect can crash the server.
         Friend Shared ReadOnly Connection As New LdapConnection()
         Public ReadOnly Path As String
@@ -43,6 +44,10 @@ Namespace Global.System.DirectoryServices
 
         ' Changes are written at once.
         Public Sub CommitChanges()
+        End Sub
+
+        ' The connection is the process's, so nothing is released.
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
