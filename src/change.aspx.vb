@@ -91,7 +91,7 @@ Public Class change
     Public Shared Function IsAccountLocked(ByVal userName As String) As Boolean
         Try
             'Get the user
-            Using entry As DirectoryEntry = ADPassChange.change.GetUser(userName)
+            Using entry As DirectoryEntry = GetUser(userName)
 
                 'Check for no user
                 If entry Is Nothing Then Return False
@@ -124,7 +124,7 @@ Public Class change
     Public Shared Sub ChangePassword(ByVal UserId As String, ByVal OldPassword As String, ByVal NewPassword As String)
 
         'Get the user
-        Dim entry As DirectoryEntry = ADPassChange.change.GetUser(UserId)
+        Dim entry As DirectoryEntry = GetUser(UserId)
 
         'Check for no user
         If entry Is Nothing Then Throw New System.Exception("Error changing password.  User not found")
