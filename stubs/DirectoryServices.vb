@@ -10,7 +10,7 @@ Namespace Global.System.DirectoryServices
         Public ReadOnly Path As String
 
         Shared Sub New()
-            Connection.Connect(AppSettings("LdapServer"), 389)
+            Connection.Connect(AppSettings("LdapServer"), LdapConnection.DEFAULT_PORT)
             Connection.Bind(AppSettings("LdapUser"), AppSettings("LdapPassword"))
         End Sub
 
@@ -61,7 +61,7 @@ Namespace Global.System.DirectoryServices
         End Sub
 
         Public Function FindOne() As SearchResult
-            Dim results = DirectoryEntry.Connection.Search(SearchRoot.Path, LdapConnection.SCOPE_SUB, Filter, {"1.1"}, False)
+            Dim results = DirectoryEntry.Connection.Search(SearchRoot.Path, LdapConnection.SCOPE_SUB, Filter, {LdapConnection.NO_ATTRS}, False)
             While results.hasMore()
                 Try
                     Return New SearchResult With {.Entry = New DirectoryEntry(results.next().DN)}

@@ -32,7 +32,7 @@ Public Class ChangeTests
     Public Sub ChangesPassword()
         Post("alice", "Start-Pass1")
         Dim ldap As New Novell.Directory.Ldap.LdapConnection()
-        ldap.Connect("127.0.0.1", 389)
+        ldap.Connect("127.0.0.1", Novell.Directory.Ldap.LdapConnection.DEFAULT_PORT)
         ldap.Bind("alice@ad.test", "New-Pass22")
     End Sub
 
