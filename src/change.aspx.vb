@@ -40,7 +40,7 @@ Public Class change
         'Set a filter
         D_Searcher.Filter = "(&(objectClass=user)(samAccountName=" & EscapeLdapFilter(UserId) & "))"
 
-        'Do a search on the directory (fEverything or anything that matches the userID
+        'Do a search on the directory (for everything or anything that matches the userID
         Dim mySearchResult As SearchResult = D_Searcher.FindOne
         D_Searcher.Dispose()
         deDirEntry.Dispose()
